@@ -419,6 +419,21 @@ Partial Public Class clsSolidEdge
         erzeugePDF(SPDFPfad, sSeiten)
     End Sub
     ''' <summary>
+    ''' Switches PDFCreator to auto-save, so that it saves the next print without asking as
+    ''' sPDFPfad. objReg keeps the values as they were before.
+    ''' </summary>
+    Private Sub erzeugePDF_PDFCreatorRegKeyErstellen(ByVal sPDFPfad As String)
+        objReg = New ClassLibrary_Registry.clsRegistry(Me.PDFCreatorRegKey)
+        With objReg
+            .setzeWert("Program", "UseAutosave", "1")
+            .setzeWert("Program", "UseAutosaveDirectory", "1")
+            .setzeWert("Program", "AutosaveDirectory", Path.GetDirectoryName(sPDFPfad))
+            .setzeWert("Program", "AutosaveFilename", Path.GetFileNameWithoutExtension(sPDFPfad))
+            ' 0 = PDF
+            .setzeWert("Program", "AutosaveFormat", "0")
+        End With
+    End Sub
+    ''' <summary>
     ''' restore runs before objReg is cleared. Each PDF run must therefore set objReg again before
     ''' the next reset.
     ''' </summary>

@@ -354,9 +354,8 @@ Public Class clsDebug
         ' Counters and the first entry are updated before the level filter, so the statistics
         ' include messages that are not written.
         lCounter(udLogArt) = lCounter(udLogArt) + 1
-        ' This reads the column of iLogEbene and writes the column of the current depth; the two
-        ' differ only for queued entries whose depth was captured earlier.
-        lCounterEbenen(udLogArt, lAktuelleLogEbene) = lCounterEbenen(udLogArt, iLogEbene) + 1
+        ' Counted at iLogEbene, the depth captured at the call, also for queued entries.
+        lCounterEbenen(udLogArt, iLogEbene) = lCounterEbenen(udLogArt, iLogEbene) + 1
         If lCounter(udLogArt) = 1 Then
             sErsterEintrag(udLogArt) = sInfo
         End If
@@ -370,11 +369,11 @@ Public Class clsDebug
         sInfo = InfoErgaenzung(sInfo)
 
         If bUseLogFile Then                         'eingerückt wird, wenn "Logfile einrücken" gesetzt ist und die Log-Art für den Debug-Log auch führt
-            schreibeLogDatei(sInfo, udLogArt)
+            schreibeLogDatei(sInfo, udLogArt, iLogEbene)
         End If
 
         If bUseDB And Not bDBError Then
-            schreibeLogDB(sInfo, cStrlogArt(udLogArt))
+            schreibeLogDB(sInfo, cStrlogArt(udLogArt), iLogEbene)
         End If
 
     End Sub
