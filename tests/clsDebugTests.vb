@@ -9,8 +9,13 @@ Imports Xunit
 ' The database tests use the MariaDB server that tests/run.sh starts; its settings come from the
 ' environment variables DEBUG_DB_*.
 Public Class clsDebugTests
+    Implements IDisposable
 
     Private sLogDatei As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".log")
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        File.Delete(sLogDatei)
+    End Sub
 
     Private Function neuesDebug() As clsDebug
         Dim oDebug As New clsDebug
