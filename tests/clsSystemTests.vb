@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Text.RegularExpressions
 Imports ClassLibrary_System
 Imports Xunit
 

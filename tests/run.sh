@@ -19,7 +19,7 @@ stoppe() {
 }
 trap stoppe EXIT
 
-if ! lpstat -r >/dev/null 2>&1 || lpstat -r | grep -q "not running"; then
+if ! lpstat -r 2>/dev/null | grep -q "is running"; then
   cupsd -f & CUPS_PID=$!
   for i in $(seq 50); do lpstat -r 2>/dev/null | grep -q "is running" && break; sleep 0.2; done
 fi
