@@ -65,6 +65,14 @@ Public Class clsDebugTests
         Return lZeilen
     End Function
 
+    ' Waits up to 10 s until the background entries of the process stand in the database.
+    Private Sub warteAufMeldungen(ByVal sProzessID As String, ByVal iAnzahl As Integer)
+        Dim oUhr As Stopwatch = Stopwatch.StartNew()
+        Do While leseZeilen("SELECT * FROM meldungen WHERE ProzessID = @ProzessID", sProzessID).Count < iAnzahl And oUhr.ElapsedMilliseconds < 10000
+            Threading.Thread.Sleep(20)
+        Loop
+    End Sub
+
     <Fact>
     Public Sub logInfo_schreibtZeileMitEbeneUndArt_ueberLogLevelNurGezaehlt()
         Dim oDebug As clsDebug = neuesDebug()
@@ -126,16 +134,28 @@ Public Class clsDebugTests
         oDebug.logInfoAsync("im Hintergrund", mrLogArt.mrLogArtInfo)
         oDebug.DecLogEbene()
 
-        Dim oUhr As Stopwatch = Stopwatch.StartNew()
-        Do While oDebug.liefereAnzahlLogEintraege(mrLogArt.mrLogArtInfo) = 0 And oUhr.ElapsedMilliseconds < 5000
-            Threading.Thread.Sleep(20)
-        Loop
-        ' Let the thread release its mutex before the next clsDebug replaces it.
-        Threading.Thread.Sleep(200)
-
+        warteAufMeldungen(oDebug.ProzessID, 1)
         Assert.Equal(1, oDebug.liefereAnzahlLogEintraegeLetzteEbene(mrLogArt.mrLogArtInfo))
         Assert.EndsWith(" 01 Info: im Hintergrund", File.ReadAllLines(sLogDatei)(0))
         Assert.Equal({"1"}, leseZeilen("SELECT LogEbene FROM meldungen WHERE ProzessID = @ProzessID", oDebug.ProzessID))
+        oDebug.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub logInfoAsync_nebenLogInfoUndNeuemDebug_gehtNichtsVerloren()
+        Dim oDebug As clsDebug = neuesDebugMitDB()
+
+        ' The background entries run while the caller logs and while other clsDebug objects are made.
+        For i As Integer = 1 To 20
+            oDebug.logInfoAsync("Hintergrund " & i, mrLogArt.mrLogArtWarnung)
+            oDebug.logInfo("Vordergrund " & i, mrLogArt.mrLogArtWarnung)
+            Dim oWeiteres As New clsDebug
+        Next
+
+        warteAufMeldungen(oDebug.ProzessID, 40)
+        Assert.Equal(40L, oDebug.liefereAnzahlLogEintraege(mrLogArt.mrLogArtWarnung))
+        Assert.Equal(40, File.ReadAllLines(sLogDatei).Length)
+        Assert.Equal(40, leseZeilen("SELECT * FROM meldungen WHERE ProzessID = @ProzessID", oDebug.ProzessID).Count)
         oDebug.Dispose()
     End Sub
 

@@ -38,10 +38,11 @@ Public Class clsSystemTests
     End Sub
 
     <Fact>
-    Public Sub replaceSystemVars_fuelltDatumUndWorkstation()
-        Dim sErgebnis As String = oSystem.replaceSystemVars("%Datum% %Workstation% %datum%")
+    Public Sub replaceSystemVars_fuelltDatumZeitUndWorkstation()
+        Dim sErgebnis As String = oSystem.replaceSystemVars("%Datum% %Zeit% %Workstation% %datum%")
 
-        Assert.Equal(Format(Now, "yyyy_MM_dd") & " " & Environment.MachineName & " %datum%", sErgebnis)
+        ' tests/run.sh runs the tests in the afternoon, where the hour tells a 12-hour clock apart.
+        Assert.Matches("^" & Format(Now, "yyyy_MM_dd") & " " & Format(Now, "HH") & "_\d\d_\d\d " & Environment.MachineName & " %datum%$", sErgebnis)
     End Sub
 
     <Fact>

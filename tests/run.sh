@@ -38,4 +38,9 @@ SQL
 mariadb --socket="$DB_DIR/sock" -u root "$DEBUG_DB_NAME" < 003_ClassLibraryDebug/src/clsDebug.sql
 
 dotnet build ClassLibrary.sln
-dotnet test tests --no-build
+# The tests run at 15 o'clock local time, in a zone UTC+x chosen for it, so that a 12-hour
+# clock shows.
+VERSATZ=$(( (15 - 10#$(date -u +%H) + 24) % 24 ))
+[ $VERSATZ -le 14 ] || VERSATZ=$((VERSATZ - 24))
+[ $VERSATZ -lt 0 ] && ZONE=Etc/GMT+$((-VERSATZ)) || ZONE=Etc/GMT-$VERSATZ
+TZ=$ZONE dotnet test tests --no-build

@@ -33,7 +33,7 @@ Partial Public Class clsSolidEdge
         Debug = New ClassLibrary_Debug.clsDebug
         ' This reads UseLogFile and DebugLevel before setPropertyDefaults_clsSolidEdge runs, so it
         ' gets the field defaults False and 0. Those are the same values the defaults method
-        ' assigns. Setting these properties later does not reach Debug.
+        ' assigns. Setting these properties later passes them on to Debug.
         With Debug
             .UseDB = False
             .UseLogFile = Me.UseLogFile
@@ -72,6 +72,7 @@ Partial Public Class clsSolidEdge
         End Get
         Set(ByVal Value As Integer)
             iDebugLevel = Value
+            Debug.LogLevel = Value
         End Set
     End Property
 
@@ -83,6 +84,7 @@ Partial Public Class clsSolidEdge
         End Get
         Set(ByVal Value As Boolean)
             bUseLogFile = Value
+            Debug.UseLogFile = Value
         End Set
     End Property
 
@@ -337,6 +339,9 @@ Partial Public Class clsSolidEdge
     End Enum
 
     Public Sub erzeugePDF(ByVal sPDFPfad As String)
+        ' An existing file would be taken for the print at once.
+        If File.Exists(sPDFPfad) = True Then Throw New exClsSolidEdgeFehler("Datei """ & sPDFPfad & """ existiert bereits")
+
         ' Every print call switches the sheets first. After this step the draft is on sheet 1 of
         ' section 1, and that sheet is the one the current-sheet range prints.
         ausblendenHintergrundblätter()
@@ -350,10 +355,15 @@ Partial Public Class clsSolidEdge
         erzeugePDF_PDFCreatorRegKeyErstellen(sPDFPfad)
 
         ' Prints only the current sheet, portrait, to the PDF printer.
-        liefereDFT.PrintOut(Drucker_PDF_Name, 1, clsSolidEdge.enumSEPrinterObjectConstants.sePortrait, , 1, False, , SolidEdgeConstants.PrintRangeConstants.seSheetCurrent, , True, True)
+        Try
+            liefereDFT.PrintOut(Drucker_PDF_Name, 1, clsSolidEdge.enumSEPrinterObjectConstants.sePortrait, , 1, False, , SolidEdgeConstants.PrintRangeConstants.seSheetCurrent, , True, True)
+        Catch ex As Exception
+            erzeugePDF_PDFCreatorRegKeyZurücksetzen()
+            Throw
+        End Try
 
         ' Waits up to Drucker_PDF_maxZeit seconds (default 30) for the PDF to appear. The registry
-        ' is restored on the timeout path and the success path.
+        ' is restored on the failed print, the timeout path and the success path.
         If clsSystem.warteBisDateiExistiert(sPDFPfad, Drucker_PDF_maxZeit) = False Then
             erzeugePDF_PDFCreatorRegKeyZurücksetzen()
             Throw New exClsSolidEdgeFehler("PDF-Dokument """ & sPDFPfad & """ wurde vom Drucker nicht erstellt")
@@ -383,6 +393,8 @@ Partial Public Class clsSolidEdge
         erzeugePDF(SPDFPfad)
     End Sub
     Public Sub erzeugePDF(ByVal sPDFPfad As String, ByVal sSeiten As String)
+        If File.Exists(sPDFPfad) = True Then Throw New exClsSolidEdgeFehler("Datei """ & sPDFPfad & """ existiert bereits")
+
         ausblendenHintergrundblätter()
 
         Dim clsSystem As New ClassLibrary_System.clsSystem
@@ -392,7 +404,12 @@ Partial Public Class clsSolidEdge
         erzeugePDF_PDFCreatorRegKeyErstellen(sPDFPfad)
 
         ' Prints the sheets given in sSeiten. The string is handed to PrintOut unchanged.
-        liefereDFT.PrintOut(Drucker_PDF_Name, 1, clsSolidEdge.enumSEPrinterObjectConstants.sePortrait, , 1, False, , SolidEdgeConstants.PrintRangeConstants.seSelectedSheets, sSeiten, True, True)
+        Try
+            liefereDFT.PrintOut(Drucker_PDF_Name, 1, clsSolidEdge.enumSEPrinterObjectConstants.sePortrait, , 1, False, , SolidEdgeConstants.PrintRangeConstants.seSelectedSheets, sSeiten, True, True)
+        Catch ex As Exception
+            erzeugePDF_PDFCreatorRegKeyZurücksetzen()
+            Throw
+        End Try
 
         If clsSystem.warteBisDateiExistiert(sPDFPfad, Drucker_PDF_maxZeit) = False Then
             erzeugePDF_PDFCreatorRegKeyZurücksetzen()
@@ -449,6 +466,13 @@ Partial Public Class clsSolidEdge
 
         If clsSystem.existsDrucker(Me.Drucker_TIFF_SW_A4_Name) = False Then Throw New exClsSolidEdgeFehler("Drucker """ & Me.Drucker_TIFF_SW_A4_Name & """ auf diesem System nicht vorhanden")
 
+        ' A file left at the fixed path by an earlier call would be taken for this print.
+        Try
+            If File.Exists(Drucker_TIFF_SW_A4_Output) = True Then File.Delete(Drucker_TIFF_SW_A4_Output)
+        Catch delete As Exception
+            Throw New exClsSolidEdgeFehler("Datei """ & Drucker_TIFF_SW_A4_Output & """ kann nicht gelöscht werden", delete)
+        End Try
+
         liefereDFT.PrintOut(Drucker_TIFF_SW_A4_Name, 1, clsSolidEdge.enumSEPrinterObjectConstants.sePortrait, , 1, False, , SolidEdgeConstants.PrintRangeConstants.seSheetCurrent, , True, True)
 
         ' The TIFF printer always writes to the fixed path Drucker_TIFF_SW_A4_Output, whatever
@@ -491,6 +515,13 @@ Partial Public Class clsSolidEdge
         Dim clsSystem As New ClassLibrary_System.clsSystem 'ClsSystem
 
         If clsSystem.existsDrucker(Me.Drucker_TIFF_SW_A4_Name) = False Then Throw New exClsSolidEdgeFehler("Drucker """ & Me.Drucker_TIFF_SW_A4_Name & """ auf diesem System nicht vorhanden")
+
+        ' A file left at the fixed path by an earlier call would be taken for this print.
+        Try
+            If File.Exists(Drucker_TIFF_SW_A4_Output) = True Then File.Delete(Drucker_TIFF_SW_A4_Output)
+        Catch delete As Exception
+            Throw New exClsSolidEdgeFehler("Datei """ & Drucker_TIFF_SW_A4_Output & """ kann nicht gelöscht werden", delete)
+        End Try
 
         liefereDFT.PrintOut(Drucker_TIFF_SW_A4_Name, 1, clsSolidEdge.enumSEPrinterObjectConstants.sePortrait, , 1, False, , SolidEdgeConstants.PrintRangeConstants.seSelectedSheets, sSeiten, True, True)
         If clsSystem.warteBisDateiExistiert(Drucker_TIFF_SW_A4_Output, Drucker_TIFF_SW_A4_maxZeit) = False Then
@@ -573,10 +604,10 @@ Partial Public Class clsSolidEdge
     End Function
 
     Public Sub aktiviereSheet(ByVal iSheetNummer As Integer)
-        ' Rejects numbers above the sheet count and negative numbers. The number is then used as
-        ' the index into all sheets of the draft.
+        ' Rejects numbers above the sheet count and below 1. The number is then used as the
+        ' one-based index into all sheets of the draft.
         If liefereDFT().Sheets.Count < iSheetNummer Then Throw New exClsSolidEdgeFehler("SheetNummer größer als Anzahl Blätter")
-        If iSheetNummer < 0 Then Throw New exClsSolidEdgeFehler("SheetNummer darf nicht negativ sein")
+        If iSheetNummer < 1 Then Throw New exClsSolidEdgeFehler("SheetNummer muss mindestens 1 sein")
         liefereDFT().Sheets.Item(iSheetNummer).Activate()
     End Sub
 

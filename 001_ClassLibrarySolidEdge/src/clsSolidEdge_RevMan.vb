@@ -35,8 +35,7 @@ Public Class clsSolidEdge_RevMan
     Debug = New clsDebug
 
     ' These reads run before the defaults below are applied, so Debug gets the field start
-    ' values 0 and False. Setting DebugLevel or UseLogFile later only changes the fields and
-    ' does not reconfigure Debug.
+    ' values 0 and False. Setting DebugLevel or UseLogFile later passes them on to Debug.
     With Debug
       .UseDB = False
       .UseLogFile = UseLogFile
@@ -76,6 +75,7 @@ Public Class clsSolidEdge_RevMan
     End Get
     Set(ByVal Value As Integer)
       iDebugLevel = Value
+      Debug.LogLevel = CType(Value, clsDebug.mrLogLevel)
     End Set
   End Property
 
@@ -86,6 +86,7 @@ Public Class clsSolidEdge_RevMan
     End Get
     Set(ByVal Value As Boolean)
       bUseLogFile = Value
+      Debug.UseLogFile = Value
     End Set
   End Property
 

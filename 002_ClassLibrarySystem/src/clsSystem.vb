@@ -62,8 +62,8 @@ Public Class clsSystem
         ' Replace is case-sensitive here, so "%datum%" is not filled in.
         sTextVar = Replace(sText, "%Datum%", sFind)
 
-        ' hole Zeit, Format hh_mm_ss
-        sFind = Format(Now, "hh_mm_ss")
+        ' hole Zeit, Format HH_mm_ss
+        sFind = Format(Now, "HH_mm_ss")
         sTextVar = Replace(sTextVar, "%Zeit%", sFind)
 
         sFind = Me.ermittleMaschinenName()

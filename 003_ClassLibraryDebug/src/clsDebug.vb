@@ -32,6 +32,7 @@ Public Class clsDebug
     Private sErsterEintrag() As String
 
     Private lAktuelleLogEbene As Integer
+    Private oSperreLogInfo As New Object
 
     Private conConnection As MySqlConnection
     Private sLogProzessID As String
@@ -64,9 +65,6 @@ Public Class clsDebug
         ProgrammName = AppDomain.CurrentDomain.BaseDirectory & Reflection.Assembly.GetExecutingAssembly.GetName.Name & ".exe"
 
         LogFilePfad = AppDomain.CurrentDomain.BaseDirectory & Reflection.Assembly.GetExecutingAssembly.GetName.Name & ".log"
-
-        mutexLogDatei = New Mutex()
-        mutexLogInfoAsync = New Mutex()
 
         ' These arrays are indexed directly by mrLogArt values 0..4, so Header entries are counted
         ' too.
@@ -102,7 +100,12 @@ Public Class clsDebug
                 command = New MySqlCommand(strSQL, conConnection)
                 command.Parameters.AddWithValue("@Endzeit", Format(Now(), "yyyy-MM-dd HH:mm:ss"))
                 command.Parameters.AddWithValue("@ProzessID", sLogProzessID)
-                command.ExecuteNonQuery()
+                Try
+                    command.ExecuteNonQuery()
+                Finally
+                    ' The connection is closed also when the end time cannot be written.
+                    conConnection.Close()
+                End Try
 
                 command = Nothing
             End If
@@ -181,6 +184,8 @@ Public Class clsDebug
                     ' Switch the database off before logging, so the nested logInfo writes the
                     ' failure only to the file and does not try the connection that just failed.
                     bUseDB = False
+                    ' Open may have worked before the process row failed.
+                    conConnection.Close()
                     logInfo("Verbindung zur Fehler-Datenbank kann nicht hergestellt werden", mrLogArt.mrLogArtkritischeFehler)
                 End Try
 
@@ -350,32 +355,35 @@ Public Class clsDebug
     End Function
 
     Public Overloads Sub logInfo(ByVal sInfo As String, ByVal udLogArt As mrLogArt, ByVal iLogEbene As Integer)
+        ' The thread of logInfoAsync runs this too: counters, first entries and the connection are
+        ' used by one thread at a time.
+        SyncLock oSperreLogInfo
+            ' Counters and the first entry are updated before the level filter, so the statistics
+            ' include messages that are not written.
+            lCounter(udLogArt) = lCounter(udLogArt) + 1
+            ' Counted at iLogEbene, the depth captured at the call, also for queued entries.
+            lCounterEbenen(udLogArt, iLogEbene) = lCounterEbenen(udLogArt, iLogEbene) + 1
+            If lCounter(udLogArt) = 1 Then
+                sErsterEintrag(udLogArt) = sInfo
+            End If
 
-        ' Counters and the first entry are updated before the level filter, so the statistics
-        ' include messages that are not written.
-        lCounter(udLogArt) = lCounter(udLogArt) + 1
-        ' Counted at iLogEbene, the depth captured at the call, also for queued entries.
-        lCounterEbenen(udLogArt, iLogEbene) = lCounterEbenen(udLogArt, iLogEbene) + 1
-        If lCounter(udLogArt) = 1 Then
-            sErsterEintrag(udLogArt) = sInfo
-        End If
+            ' Logging ausschalten (nur die erstellten Statistiken werden ausgegeben)
+            'aber vorher die LogEbenen setzen ******
+            If udLogArt > udLogLevel Then
+                Exit Sub
+            End If
 
-        ' Logging ausschalten (nur die erstellten Statistiken werden ausgegeben)
-        'aber vorher die LogEbenen setzen ******
-        If udLogArt > udLogLevel Then
-            Exit Sub
-        End If
+            sInfo = InfoErgaenzung(sInfo)
 
-        sInfo = InfoErgaenzung(sInfo)
+            If bUseLogFile Then                         'eingerückt wird, wenn "Logfile einrücken" gesetzt ist und die Log-Art für den Debug-Log auch führt
+                schreibeLogDatei(sInfo, udLogArt, iLogEbene)
+            End If
 
-        If bUseLogFile Then                         'eingerückt wird, wenn "Logfile einrücken" gesetzt ist und die Log-Art für den Debug-Log auch führt
-            schreibeLogDatei(sInfo, udLogArt, iLogEbene)
-        End If
+            If bUseDB And Not bDBError Then
+                schreibeLogDB(sInfo, cStrlogArt(udLogArt), iLogEbene)
+            End If
 
-        If bUseDB And Not bDBError Then
-            schreibeLogDB(sInfo, cStrlogArt(udLogArt), iLogEbene)
-        End If
-
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -396,8 +404,9 @@ Public Class clsDebug
     End Sub
 
     Private Shared queueLogs As New Queue
-    Private Shared mutexLogDatei As Mutex
-    Private Shared mutexLogInfoAsync As Mutex
+    ' Made once for all instances, so that no constructor replaces a mutex another thread holds.
+    Private Shared mutexLogDatei As New Mutex()
+    Private Shared mutexLogInfoAsync As New Mutex()
 
     'die Veranlassung für die gleichzeitige Nutzung der Datei kommt aus dem Dropbox-Sync-Dienst.
     'Wenn dort ein Fehler auftritt wird diesr sofort von der Datei gemeldet.
@@ -461,7 +470,7 @@ Public Class clsDebug
 
         ' With indenting on, depth 2 adds four spaces after the timestamp. The depth is printed
         ' with two digits, e.g. "02", and depth 100 prints "100".
-        sLogEintrag = Format(Now(), "yyyy_MM_dd_hh_mm_ss") & sLogEbene & " " & Format(iLogEbene, "00") & " " & cStrlogArt(udLogArt) & " " & sInfo
+        sLogEintrag = Format(Now(), "yyyy_MM_dd_HH_mm_ss") & sLogEbene & " " & Format(iLogEbene, "00") & " " & cStrlogArt(udLogArt) & " " & sInfo
 
         ' Any error opening or writing the file is swallowed, so logging never throws from here
         ' and the mutex is always released below.
