@@ -459,6 +459,17 @@ Partial Public Class clsSolidEdge
         objReg = Nothing
     End Sub
 
+    ''' <summary>
+    ''' A file left at the fixed path by an earlier call would be taken for the next print.
+    ''' </summary>
+    Private Sub erzeugeTifA4_AusgabeLöschen()
+        Try
+            If File.Exists(Drucker_TIFF_SW_A4_Output) = True Then File.Delete(Drucker_TIFF_SW_A4_Output)
+        Catch delete As Exception
+            Throw New exClsSolidEdgeFehler("Datei """ & Drucker_TIFF_SW_A4_Output & """ kann nicht gelöscht werden", delete)
+        End Try
+    End Sub
+
     Public Sub erzeugeTifA4(ByVal sTiffPfad As String)
         ausblendenHintergrundblätter()
 
@@ -466,12 +477,7 @@ Partial Public Class clsSolidEdge
 
         If clsSystem.existsDrucker(Me.Drucker_TIFF_SW_A4_Name) = False Then Throw New exClsSolidEdgeFehler("Drucker """ & Me.Drucker_TIFF_SW_A4_Name & """ auf diesem System nicht vorhanden")
 
-        ' A file left at the fixed path by an earlier call would be taken for this print.
-        Try
-            If File.Exists(Drucker_TIFF_SW_A4_Output) = True Then File.Delete(Drucker_TIFF_SW_A4_Output)
-        Catch delete As Exception
-            Throw New exClsSolidEdgeFehler("Datei """ & Drucker_TIFF_SW_A4_Output & """ kann nicht gelöscht werden", delete)
-        End Try
+        erzeugeTifA4_AusgabeLöschen()
 
         liefereDFT.PrintOut(Drucker_TIFF_SW_A4_Name, 1, clsSolidEdge.enumSEPrinterObjectConstants.sePortrait, , 1, False, , SolidEdgeConstants.PrintRangeConstants.seSheetCurrent, , True, True)
 
@@ -516,12 +522,7 @@ Partial Public Class clsSolidEdge
 
         If clsSystem.existsDrucker(Me.Drucker_TIFF_SW_A4_Name) = False Then Throw New exClsSolidEdgeFehler("Drucker """ & Me.Drucker_TIFF_SW_A4_Name & """ auf diesem System nicht vorhanden")
 
-        ' A file left at the fixed path by an earlier call would be taken for this print.
-        Try
-            If File.Exists(Drucker_TIFF_SW_A4_Output) = True Then File.Delete(Drucker_TIFF_SW_A4_Output)
-        Catch delete As Exception
-            Throw New exClsSolidEdgeFehler("Datei """ & Drucker_TIFF_SW_A4_Output & """ kann nicht gelöscht werden", delete)
-        End Try
+        erzeugeTifA4_AusgabeLöschen()
 
         liefereDFT.PrintOut(Drucker_TIFF_SW_A4_Name, 1, clsSolidEdge.enumSEPrinterObjectConstants.sePortrait, , 1, False, , SolidEdgeConstants.PrintRangeConstants.seSelectedSheets, sSeiten, True, True)
         If clsSystem.warteBisDateiExistiert(Drucker_TIFF_SW_A4_Output, Drucker_TIFF_SW_A4_maxZeit) = False Then

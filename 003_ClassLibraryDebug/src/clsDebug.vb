@@ -102,9 +102,10 @@ Public Class clsDebug
                 command.Parameters.AddWithValue("@ProzessID", sLogProzessID)
                 Try
                     command.ExecuteNonQuery()
-                Finally
+                Catch
                     ' The connection is closed also when the end time cannot be written.
                     conConnection.Close()
+                    Throw
                 End Try
 
                 command = Nothing
