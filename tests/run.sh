@@ -35,7 +35,7 @@ CREATE USER '$DEBUG_DB_USER'@'localhost' IDENTIFIED BY '$DEBUG_DB_PASSWORT';
 CREATE USER '$DEBUG_DB_USER'@'127.0.0.1' IDENTIFIED BY '$DEBUG_DB_PASSWORT';
 GRANT ALL ON $DEBUG_DB_NAME.* TO '$DEBUG_DB_USER'@'localhost', '$DEBUG_DB_USER'@'127.0.0.1';
 SQL
-mariadb --socket="$DB_DIR/sock" -u root "$DEBUG_DB_NAME" < 003_ClassLibraryDebug/src/clsDebug.sql
+mariadb --socket="$DB_DIR/sock" -u root "$DEBUG_DB_NAME" < ClassLibrary_Debug/clsDebug.sql
 
 dotnet build ClassLibrary.sln
 # The tests run at 15 o'clock local time, in a zone UTC+x chosen for it, so that a 12-hour
