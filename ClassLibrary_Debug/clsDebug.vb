@@ -482,7 +482,7 @@ Public Class clsDebug
             wsStreamWriter = New StreamWriter(sLogFilePfad, True)
 
             Try
-                wsStreamWriter.WriteLine((sLogEintrag))
+                wsStreamWriter.WriteLine(sLogEintrag)
             Catch ex As Exception
 
             Finally

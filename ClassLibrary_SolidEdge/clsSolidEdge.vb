@@ -48,11 +48,9 @@ Partial Public Class clsSolidEdge
     Private Sub prüfeCodeAbhängigkeiten()
         'überprüfe ob alle für diesen Code notwendigen Assemblies ordnungsgemäß verlinkt sind
         Try
-            Dim iTestEbene As Integer
             Dim seBlatt As SolidEdgeFrameworkSupport.TextBox = Nothing
             Dim seApp As SolidEdgeFramework.Application = Nothing
             Dim seDFT As SolidEdgeDraft.DraftDocument = Nothing
-            iTestEbene = 1
         Catch ex As Exception
             Throw New exClsSolidEdgeFehler("folgende ActiveX-Komponenten sind notwendig: " & vbNewLine & _
                                             """SolidEdgeFramework""" & vbNewLine & _
@@ -118,7 +116,6 @@ Partial Public Class clsSolidEdge
 
     End Sub
     Public Function liefereSE(ByVal bStarteSE As Boolean) As SolidEdgeFramework.Application 'seApp
-        Dim bFlag As Boolean = True
         Try
             ' Attaches to an already running instance. Any failure here counts as "not found". A
             ' new instance is started only when bStarteSE is True.

@@ -121,8 +121,6 @@ Public Class clsSolidEdge_RevMan
     ' servers.
     Const CRevMan As String = "RevisionManager.Application"
 
-    Dim declaredInFunc As Boolean = True ' Variable mit der Bestimmt werden kann ob die Deklaration in dieser Funktion passierte, so lässt sich FehlerMeldung verbessern
-
     ' Ob RevisionManager bereits geöffnet ist, nachsehen
     Dim myRevMan As RevisionManager.Application
     Try

@@ -33,7 +33,7 @@ Public Class clsSystem
     End Function
 
     Public Function liefereTempPath() As String
-        Return System.IO.Path.GetTempPath.ToString
+        Return System.IO.Path.GetTempPath
     End Function
 
     Public Sub Pause(ByVal iMSec As Integer)
