@@ -68,11 +68,11 @@ Public Class clsDebug
 
         ' These arrays are indexed directly by mrLogArt values 0..4, so Header entries are counted
         ' too.
-        ReDim lCounter(4)
+        ReDim lCounter(mrLogArt.mrLogArtInfo)
         lAktuelleLogEbene = 0
         ' The depth dimension starts with columns 0 and 1 for depth 0 and the level below it.
-        ReDim lCounterEbenen(4, lAktuelleLogEbene + 1)
-        ReDim sErsterEintrag(4)
+        ReDim lCounterEbenen(mrLogArt.mrLogArtInfo, lAktuelleLogEbene + 1)
+        ReDim sErsterEintrag(mrLogArt.mrLogArtInfo)
         Dim lZaehler As Integer
         For lZaehler = 0 To lCounter.Length - 1
             lCounter(lZaehler) = 0

@@ -42,9 +42,8 @@ Public Class clsSystem
 
     Public Function warteBisDateiExistiert(ByVal sDateiPfad As String, ByVal lMaxSekunden As Long) As Boolean
         Dim dStartDat As DateTime = DateTime.Now()
-        ' Ticks count 10,000,000 per second, so 5 seconds is 50,000,000 ticks. The file is polled
-        ' once per second, and zero or negative seconds skip the loop entirely.
-        Do While (((DateTime.Now.Ticks - dStartDat.Ticks) < (lMaxSekunden * 10000000L)) And (Not System.IO.File.Exists(sDateiPfad)))
+        ' The file is polled once per second, and zero or negative seconds skip the loop entirely.
+        Do While (((DateTime.Now.Ticks - dStartDat.Ticks) < (lMaxSekunden * TimeSpan.TicksPerSecond)) And (Not System.IO.File.Exists(sDateiPfad)))
             Call Me.Pause(1000)
         Loop
         ' This extra second runs even when the file existed at once, so every call takes at least
