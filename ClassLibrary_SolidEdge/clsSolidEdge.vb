@@ -170,14 +170,14 @@ Partial Public Class clsSolidEdge
     ''' </summary>
     Private objReg As ClassLibrary_Registry.clsRegistry
 
-    Private bSlowModeTime_ausblendenHintergrundblätter As Integer
+    Private iSlowModeTime_ausblendenHintergrundblätter As Integer
     Public Property SlowModeTime_ausblendenHintergrundblätter() As Integer
         'Enthält die Wartezeit zwischen den Hintergrunddeaktivierungsschritten
         Get
-            Return bSlowModeTime_ausblendenHintergrundblätter
+            Return iSlowModeTime_ausblendenHintergrundblätter
         End Get
         Set(ByVal Value As Integer)
-            bSlowModeTime_ausblendenHintergrundblätter = Value
+            iSlowModeTime_ausblendenHintergrundblätter = Value
         End Set
     End Property
 

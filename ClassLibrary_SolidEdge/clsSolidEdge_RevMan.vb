@@ -201,13 +201,13 @@ Public Class clsSolidEdge_RevMan
     ' is returned.
     For iCntr As Integer = 1 To collLinks.Count
 
-      Dim document2 As RevisionManager.Document = CType(collLinks(iCntr), RevisionManager.Document)
+      Dim linkedDocument As RevisionManager.Document = CType(collLinks(iCntr), RevisionManager.Document)
 
       ' Fülle Struktur
       Dim tmpStruktur As New SEDocStructur
-      tmpStruktur.sPfad = document2.FullName
+      tmpStruktur.sPfad = linkedDocument.FullName
       ' Only the path and use count are filled; the other fields and subNodes stay Nothing.
-      tmpStruktur.iAnzahl = document2.Occurrences
+      tmpStruktur.iAnzahl = linkedDocument.Occurrences
 
       ' The structure is boxed on Add, so callers get a copy and changes to it do not reach the
       ' stored entry.
